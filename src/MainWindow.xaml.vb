@@ -10,6 +10,7 @@ Partial Class MainWindow
     Private leapController As New Leap.Controller
     Private touchIndicator As New System.Windows.Ink.DrawingAttributes
     Private touchPoint As System.Windows.Input.StylusPoint
+    Private leftButtonDown As Boolean
 
     Private xmldoc As System.Xml.Linq.XElement
 
@@ -119,6 +120,44 @@ Partial Class MainWindow
         touchIndicator.Width = 15
         touchIndicator.Height = 15
         touchIndicator.StylusTip = System.Windows.Ink.StylusTip.Ellipse
+
+    End Sub
+
+    Private Sub Update(sender As Object, e As EventArgs)
+
+        Dim frame As Leap.Frame = leapController.Frame()
+        Dim touching As Boolean = False
+
+        FingersCount = frame.Fingers.Count
+
+        InkCanvas1.Strokes.Clear()
+
+        If (FingersCount > 0) Then
+            Dim finger As Leap.Finger = frame.Fingers.Frontmost
+            Dim normalized As Leap.Vector = frame.InteractionBox.NormalizePoint(finger.StabilizedTipPosition)
+
+            ' Leap's y grows upward, the screen's downward.
+            tx = normalized.x * windowWidth
+            ty = (1 - normalized.y) * windowHeight
+            x = CInt(tx)
+            y = CInt(ty)
+
+            SetCursorPos(x, y)
+
+            touchPoint = New System.Windows.Input.StylusPoint(tx, ty)
+            InkCanvas1.Strokes.Add(New System.Windows.Ink.Stroke( _
+                New System.Windows.Input.StylusPointCollection(New System.Windows.Input.StylusPoint() {touchPoint}), touchIndicator))
+
+            touching = (finger.TouchZone = Leap.Pointable.Zone.ZONETOUCHING)
+        End If
+
+        ' One touch is one click: the button goes down as the finger starts touching and up as it stops.
+        If (touching AndAlso Not leftButtonDown) Then
+            apimouse_event(MOUSEEVENTF_LEFTDOWN, 0, 0, 0, 0)
+        ElseIf (Not touching AndAlso leftButtonDown) Then
+            apimouse_event(MOUSEEVENTF_LEFTUP, 0, 0, 0, 0)
+        End If
+        leftButtonDown = touching
 
     End Sub
 
