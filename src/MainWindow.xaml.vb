@@ -88,9 +88,9 @@ Partial Class MainWindow
             ComboBox2.Items.Add(Audio.Name)
         Next
 
-        ' This selects the second listed device in each box.
-        ComboBox1.SelectedIndex = 1
-        ComboBox2.SelectedIndex = 1
+        ' This selects the second listed device in each box, or the only one where just one is listed.
+        ComboBox1.SelectedIndex = Math.Min(1, ComboBox1.Items.Count - 1)
+        ComboBox2.SelectedIndex = Math.Min(1, ComboBox2.Items.Count - 1)
 
         ' The combo boxes hold plain name strings, so SelectedValue passes the chosen device name
         ' to myWebCam.
@@ -205,7 +205,8 @@ Partial Class MainWindow
     Private Sub nextButton_Click(sender As Object, e As RoutedEventArgs) Handles nextButton.Click
 
 
-        prevButton.IsEnabled = True
+        ' prevButton is enabled only when a frame before the one about to be shown exists.
+        prevButton.IsEnabled = (Index > 0)
 
         ShowArea.Children.Clear()
 
@@ -247,12 +248,12 @@ Partial Class MainWindow
 
         Me.myImage = New System.Windows.Controls.Image()
 
-
+        ' nextButton has already moved Index past the frame shown, so the frame before it is shown.
+        Index = ResultIndex - 1
 
         With myImage
             .Width = 640
             .Height = 480
-            ' The frame at the current Index is shown before Index moves back.
             .Source = New System.Windows.Media.Imaging.BitmapImage(New Uri("Images/" + ImageList(Index), UriKind.Relative))
             .Stretch = System.Windows.Media.Stretch.Fill
         End With
@@ -261,12 +262,13 @@ Partial Class MainWindow
 
         ShowArea.Children.Add(Me.myImage)
 
-        ' At index 0 Index is clamped and prevButton is disabled so Index never goes negative.
+        ' At index 0 prevButton is disabled, so no press reads a frame before the first. Either way
+        ' Index then points at the frame after the one shown, where nextButton goes on.
         If (Index <= 0) Then
-            Index = 0
+            Index = 1
             prevButton.IsEnabled = False
         Else
-            Index -= 1
+            Index += 1
         End If
 
         gouseiButton.IsEnabled = True
