@@ -262,14 +262,12 @@ Partial Class MainWindow
 
         ShowArea.Children.Add(Me.myImage)
 
-        ' At index 0 prevButton is disabled, so no press reads a frame before the first. Either way
-        ' Index then points at the frame after the one shown, where nextButton goes on.
+        ' At index 0 prevButton is disabled, so no press reads a frame before the first. Index then
+        ' points at the frame after the one shown, where nextButton goes on.
         If (Index <= 0) Then
-            Index = 1
             prevButton.IsEnabled = False
-        Else
-            Index += 1
         End If
+        Index += 1
 
         gouseiButton.IsEnabled = True
 
