@@ -77,14 +77,14 @@ Partial Class MainWindow
             Microsoft.Expression.Encoder.Devices.EncoderDevices.FindDevices(Microsoft.Expression.Encoder.Devices.EncoderDeviceType.Video)
 
         '利用可能なオーディオデバイスの取得
-        Dim AudiooDevices As System.Collections.ObjectModel.Collection(Of Microsoft.Expression.Encoder.Devices.EncoderDevice) = _
+        Dim audioDevices As System.Collections.ObjectModel.Collection(Of Microsoft.Expression.Encoder.Devices.EncoderDevice) = _
             Microsoft.Expression.Encoder.Devices.EncoderDevices.FindDevices(Microsoft.Expression.Encoder.Devices.EncoderDeviceType.Audio)
 
         For Each Video As Microsoft.Expression.Encoder.Devices.EncoderDevice In videoDevices
             ComboBox1.Items.Add(Video.Name)
         Next
 
-        For Each Audio As Microsoft.Expression.Encoder.Devices.EncoderDevice In AudiooDevices
+        For Each Audio As Microsoft.Expression.Encoder.Devices.EncoderDevice In audioDevices
             ComboBox2.Items.Add(Audio.Name)
         Next
 
