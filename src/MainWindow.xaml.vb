@@ -47,7 +47,7 @@ Partial Class MainWindow
         Me.xmldoc = System.Xml.Linq.XElement.Load("colorFrame.xml")
         ' Each 画像名 element holds a frame file name under Images/, and document order sets the
         ' paging order.
-        For Each element As System.Xml.Linq.XElement In (From item In Me.xmldoc.Descendants("画像名") Select item)
+        For Each element As System.Xml.Linq.XElement In Me.xmldoc.Descendants("画像名")
             Me.ImageList.Add(element.Value)
         Next
 
