@@ -379,7 +379,7 @@ Partial Class MainWindow
     Private Sub MediaElement1_MediaEnded(sender As Object, e As RoutedEventArgs) Handles MediaElement1.MediaEnded
         MediaElement1.Stop()
         ' The position is rewound so the next Play starts from the beginning.
-        MediaElement1.Position = New TimeSpan(0)
+        MediaElement1.Position = TimeSpan.Zero
         playButton.IsEnabled = True
         recordButton.IsEnabled = True
         recordStopButton.IsEnabled = False
