@@ -308,9 +308,8 @@ Partial Class MainWindow
 
         Image1.Source = WebCameraImageWB
 
-        Dim bmp = New System.Windows.Media.Imaging.WriteableBitmap(CType(Image1.Source, System.Windows.Media.Imaging.BitmapSource))
         Dim encoder = New System.Windows.Media.Imaging.PngBitmapEncoder()
-        encoder.Frames.Add(System.Windows.Media.Imaging.BitmapFrame.Create(bmp))
+        encoder.Frames.Add(System.Windows.Media.Imaging.BitmapFrame.Create(WebCameraImageWB))
         ' FileMode.Create overwrites the file, so each blend replaces the previous Test.png.
         Using fileStream = System.IO.File.Open(System.IO.Path.Combine(BiltImagePath, "Test.png"), System.IO.FileMode.Create)
             encoder.Save(fileStream)
